@@ -35,6 +35,7 @@ Public Class clsEnvTests
         RunInAppBase(Sub()
                          Dim traceLog As String = AppDomain.CurrentDomain.BaseDirectory & "Trace.log"
                          File.Delete(traceLog)
+                         clsEnv.serialize()
                          File.WriteAllText(EnvFile, "not xml")
                          clsEnv.Fields.WarningTimer = 7
                          clsEnv.initialize()
