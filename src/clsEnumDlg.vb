@@ -338,7 +338,7 @@ Public Class clsEnumDlg
         ' Static controls whose text is empty or contains "%" are passed over. The first other one
         ' ends the enumeration.
         If strText.Length > 0 AndAlso strText.IndexOf("%") < 0 Then
-            If strText.IndexOf("ごみ箱") > 0 Then
+            If strText.IndexOf("ごみ箱") >= 0 Then
                 blnRecycler = True
             End If
             EnumChildWindowsProc3 = 0
