@@ -85,7 +85,7 @@ Public Class clsEnumDlg
         For i = 1 To colWindows.Count
             ' Item(1) is the first array added for this entry, and element 0 of it is the dialog
             ' handle.
-            lngWindow = EnumChildWindows(colWindows(i).Item(1)(0), AddressOf EnumChildWindowsProc, CInt(i))
+            lngWindow = EnumChildWindows(colWindows(i).Item(1)(0), AddressOf EnumChildWindowsProc, i)
         Next i
         GetAllWindows = colWindows
     End Function
@@ -296,7 +296,6 @@ Public Class clsEnumDlg
         On Error Resume Next
 
         Dim bytClass(64) As Byte
-        Dim bytText(512) As Byte
         Dim lBytesCopied As Long
         Dim i As Integer, strText As String
 
@@ -359,7 +358,6 @@ Public Class clsEnumDlg
 
         Dim TextLength As Integer, lRet As Integer, idx As Integer
         Dim buf() As Byte
-        Dim text As String
 
         ReDim buf(255)
 
@@ -367,16 +365,15 @@ Public Class clsEnumDlg
         'ステータスバーの各領域から文字列を取得する。
 
         For idx = 0 To lRet - 1
-            TextLength = SendMessage2(hwnd, SB_GETTEXTLENGTH, CInt(idx), 0)
+            TextLength = SendMessage2(hwnd, SB_GETTEXTLENGTH, idx, 0)
             ' SB_GETTEXTLENGTH returns the length in the low word and drawing flags in the high
             ' word.
             TextLength = TextLength And &HFFFF&
             If TextLength > 0 Then
                 ' The status bar belongs to another process, so the 256-byte buffer has to be
                 ' copied into that process for SB_GETTEXT. buf is reused for every part.
-                SendMessageByVAEString(hwnd, SB_GETTEXT, CInt(idx), buf)
-                text = StripNulls(buf)
-                GetStatusBarText = GetStatusBarText & text
+                SendMessageByVAEString(hwnd, SB_GETTEXT, idx, buf)
+                GetStatusBarText = GetStatusBarText & StripNulls(buf)
             End If
             If idx < lRet - 1 Then
                 GetStatusBarText = GetStatusBarText & ","
@@ -447,54 +444,47 @@ Public Class clsEnumDlg
     Public Shared Function SendMessageByVAEString(ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam() As Byte) As Integer
         On Error Resume Next
 
-        Dim TextC8() As Byte
-        Dim Process As Integer, hProcess As Integer, mAddress As Integer, ret As Integer, ProcessID As Integer
+        Dim hProcess As Integer, mAddress As Integer, ret As Integer, ProcessID As Integer
 
-        TextC8 = lParam
         GetWindowThreadProcessId(hwnd, ProcessID)
         hProcess = OpenProcess(PROCESS_VM_OPERATION Or PROCESS_VM_READ Or PROCESS_VM_WRITE, 0, ProcessID)
         If hProcess = 0 Then
             Return 0
         End If
 
-        Process = hProcess
         ' The allocation matches the local buffer length, so the target can write at most that
         ' many bytes.
-        mAddress = VirtualAllocEx(Process, 0, TextC8.Length, MEM_RESERVE Or MEM_COMMIT, PAGE_READWRITE)
+        mAddress = VirtualAllocEx(hProcess, 0, lParam.Length, MEM_RESERVE Or MEM_COMMIT, PAGE_READWRITE)
         If mAddress = 0 Then
             SendMessageByVAEString = 0
-            CloseHandle(Process)
+            CloseHandle(hProcess)
             Exit Function
         End If
 
-        Dim tAddress As Integer
-        tAddress = mAddress
-        ret = WriteProcessMemory(Process, tAddress, TextC8, TextC8.Length, 0)
+        ret = WriteProcessMemory(hProcess, mAddress, lParam, lParam.Length, 0)
         If ret = 0 Then
             SendMessageByVAEString = 0
-            VirtualFreeEx(Process, tAddress, 0, MEM_RELEASE)
-            CloseHandle(Process)
+            VirtualFreeEx(hProcess, mAddress, 0, MEM_RELEASE)
+            CloseHandle(hProcess)
             Exit Function
         End If
 
-        SendMessageByVAEString = SendMessage2(hwnd, wMsg, wParam, tAddress)
+        SendMessageByVAEString = SendMessage2(hwnd, wMsg, wParam, mAddress)
 
-        ret = ReadProcessMemory(Process, tAddress, TextC8, TextC8.Length, 0)
+        ret = ReadProcessMemory(hProcess, mAddress, lParam, lParam.Length, 0)
         If ret = 0 Then
             SendMessageByVAEString = 0
-            VirtualFreeEx(Process, tAddress, 0, MEM_RELEASE)
-            CloseHandle(Process)
+            VirtualFreeEx(hProcess, mAddress, 0, MEM_RELEASE)
+            CloseHandle(hProcess)
             Exit Function
         End If
 
-        lParam = TextC8
-
-        ret = VirtualFreeEx(Process, tAddress, 0, MEM_RELEASE)
+        ret = VirtualFreeEx(hProcess, mAddress, 0, MEM_RELEASE)
         If ret = 0 Then
             SendMessageByVAEString = 0
         End If
 
-        ret = CloseHandle(Process)
+        ret = CloseHandle(hProcess)
         If ret = 0 Then
             SendMessageByVAEString = 0
         End If
