@@ -71,7 +71,7 @@ Public Class clsEnumDlg
 
     Public Shared Function GetAllWindows(ByVal rccDrv() As String) As Collection
         On Error Resume Next
-        Dim lngWindow As Long
+        Dim lngRet As Long
         Dim i As Long
 
         ' Callbacks read and write these shared fields, so GetAllWindows must not run concurrently
@@ -81,11 +81,11 @@ Public Class clsEnumDlg
         ' EnumWindowsProc fills colWindows during this call. Each entry then receives its
         ' children, with the 1-based index i passed as lParam so EnumChildWindowsProc can find its
         ' Collection.
-        lngWindow = EnumWindows(AddressOf EnumWindowsProc, 0)
+        lngRet = EnumWindows(AddressOf EnumWindowsProc, 0)
         For i = 1 To colWindows.Count
             ' Item(1) is the first array added for this entry, and element 0 of it is the dialog
             ' handle.
-            lngWindow = EnumChildWindows(colWindows(i).Item(1)(0), AddressOf EnumChildWindowsProc, i)
+            lngRet = EnumChildWindows(colWindows(i).Item(1)(0), AddressOf EnumChildWindowsProc, i)
         Next i
         GetAllWindows = colWindows
     End Function
@@ -94,8 +94,8 @@ Public Class clsEnumDlg
         On Error Resume Next
 
         Dim lBytesCopied As Long, i As Integer
-        Dim blnLoop1 As Boolean, blnLoop2 As Boolean, nomalPapa As Boolean
-        Dim lngReturn As Integer, lngHwndPapa As Integer
+        Dim blnTitleMatch As Boolean, blnPapaMatch As Boolean, blnDesktopPapa As Boolean
+        Dim lngHwndTop As Integer, lngHwndPapa As Integer
         Dim bytClass(64) As Byte, bytClass2() As Byte, bytTitle(128) As Byte, bytText() As Byte
         Dim DltWndInf1 As Collection
         Dim DltWndItems1() As Object, DltWndInf2 As Collection
@@ -114,84 +114,84 @@ Public Class clsEnumDlg
         Next i
 
         lBytesCopied = SendMessage(hWnd, WM_GETTEXT, UBound(bytTitle), bytTitle)
-        blnLoop1 = True
+        blnTitleMatch = True
         For i = 0 To UBound(ChkClassTitle1)
             If bytTitle(i) <> ChkClassTitle1(i) Then
-                blnLoop1 = False
+                blnTitleMatch = False
                 Exit For
             End If
         Next i
-        If Not blnLoop1 Then
-            blnLoop1 = True
+        If Not blnTitleMatch Then
+            blnTitleMatch = True
             For i = 0 To UBound(ChkClassTitle2)
                 If bytTitle(i) <> ChkClassTitle2(i) Then
-                    blnLoop1 = False
+                    blnTitleMatch = False
                     Exit For
                 End If
             Next i
         End If
-        If Not blnLoop1 Then
-            blnLoop1 = True
+        If Not blnTitleMatch Then
+            blnTitleMatch = True
             For i = 0 To UBound(ChkClassTitle3)
                 If bytTitle(i) <> ChkClassTitle3(i) Then
-                    blnLoop1 = False
+                    blnTitleMatch = False
                     Exit For
                 End If
             Next i
         End If
-        If Not blnLoop1 Then
+        If Not blnTitleMatch Then
             EnumWindowsProc = 1
             Exit Function
         End If
 
         ' A top-level window with no parent is never treated as a delete dialog. Otherwise climb
         ' to the topmost ancestor, whose class decides the branch below.
-        lngReturn = GetParent(hWnd)
-        If lngReturn = 0 Then
+        lngHwndTop = GetParent(hWnd)
+        If lngHwndTop = 0 Then
             EnumWindowsProc = 1 : Exit Function
         Else
             Do
-                lngHwndPapa = GetParent(lngReturn)
+                lngHwndPapa = GetParent(lngHwndTop)
                 If lngHwndPapa <> 0 Then
-                    lngReturn = lngHwndPapa
+                    lngHwndTop = lngHwndPapa
                 Else
                     Exit Do
                 End If
             Loop
         End If
         ReDim bytClass2(64)
-        lBytesCopied = GetClassName(lngReturn, bytClass2, UBound(bytClass2))
-        blnLoop2 = True
+        lBytesCopied = GetClassName(lngHwndTop, bytClass2, UBound(bytClass2))
+        blnPapaMatch = True
         For i = 0 To UBound(ChkClassPapa1)
             If bytClass2(i) <> ChkClassPapa1(i) Then
-                blnLoop2 = False
+                blnPapaMatch = False
                 Exit For
             End If
         Next i
-        If Not blnLoop2 Then
-            blnLoop2 = True
+        If Not blnPapaMatch Then
+            blnPapaMatch = True
             For i = 0 To UBound(ChkClassPapa2)
                 If bytClass2(i) <> ChkClassPapa2(i) Then
-                    blnLoop2 = False
+                    blnPapaMatch = False
                     Exit For
                 End If
             Next i
         End If
-        ' nomalPapa ends up true only when the ancestor matched Progman. A CabinetWClass or
+        ' blnDesktopPapa ends up true only when the ancestor matched Progman. A CabinetWClass or
         ' ExploreWClass ancestor leaves it false.
-        nomalPapa = False
-        If Not blnLoop2 Then
-            blnLoop2 = True
-            nomalPapa = True
+        blnDesktopPapa = False
+        If Not blnPapaMatch Then
+            blnPapaMatch = True
+            blnDesktopPapa = True
             For i = 0 To UBound(ChkClassPrgm)
                 If bytClass2(i) <> ChkClassPrgm(i) Then
-                    blnLoop2 = False
-                    nomalPapa = False
+                    blnPapaMatch = False
+                    blnDesktopPapa = False
                     Exit For
                 End If
             Next i
         End If
-        If Not blnLoop2 Then
+        If Not blnPapaMatch Then
             EnumWindowsProc = 1
             Exit Function
         End If
@@ -200,9 +200,9 @@ Public Class clsEnumDlg
         ' starting with two backslashes always warns. A title starting with a drive letter found
         ' in RecyclerDrive is skipped. Any other title warns only if the status bar mentions
         ' intranet or internet.
-        If Not nomalPapa Then
+        If Not blnDesktopPapa Then
             ReDim bytText(512)
-            lBytesCopied = SendMessage(lngReturn, WM_GETTEXT, UBound(bytText), bytText)
+            lBytesCopied = SendMessage(lngHwndTop, WM_GETTEXT, UBound(bytText), bytText)
             If (bytText.Length >= 2 AndAlso bytText(0) = Asc("\"c)) And bytText(1) = Asc("\"c) Then
                 '(一部の)デスクトップアプリケーションからの削除の場合？
                 ' NOOP
@@ -217,7 +217,7 @@ Public Class clsEnumDlg
                 Next i
             Else
                 blnIntraNet = False
-                lBytesCopied = EnumChildWindows(lngReturn, AddressOf EnumChildWindowsProc2, 0)
+                lBytesCopied = EnumChildWindows(lngHwndTop, AddressOf EnumChildWindowsProc2, 0)
                 If Not blnIntraNet Then
                     EnumWindowsProc = 1
                     Exit Function
